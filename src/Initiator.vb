@@ -75,15 +75,13 @@ Public Class TwilioBridgeClient
         Dim json As String = serializer.Serialize(request)
         Dim buffer As Byte() = Encoding.UTF8.GetBytes(json)
 
-        ' This write and the header setup run outside the Try below. A failure to connect here
-        ' propagates to the caller instead of becoming a RespuestaEnvio.
-        Using reqStream = httpRequest.GetRequestStream()
-            reqStream.Write(buffer, 0, buffer.Length)
-        End Using
-
         Dim resultado As RespuestaEnvio = Nothing
 
         Try
+            Using reqStream = httpRequest.GetRequestStream()
+                reqStream.Write(buffer, 0, buffer.Length)
+            End Using
+
             Using httpResponse = CType(httpRequest.GetResponse(), HttpWebResponse)
                 Using respStream = httpResponse.GetResponseStream()
                     Using reader As New StreamReader(respStream, Encoding.UTF8)

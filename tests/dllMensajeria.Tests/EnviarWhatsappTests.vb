@@ -84,4 +84,18 @@ Public Class EnviarWhatsappTests
             Assert.True(bridge.Requests.Single().Envio().useMock)
         End Using
     End Sub
+
+    <Fact>
+    Public Sub BridgeDown_Answers503()
+        Dim url = "http://127.0.0.1:" & TestListener.FreePort()
+        WriteSettings(url, "{ ""Mode"": ""Real"" }")
+
+        Dim direct = New TwilioBridgeClient(url).Send(New RequestEnvio())
+        Dim viaMensajes = Mensajes.EnviarWhatsapp("5512345678", "Hola", "Texto", "", "")
+
+        For Each r In {direct, viaMensajes}
+            Assert.Equal(503, r.code)
+            Assert.Equal("No se pudo conectar con el servicio (conexión rechazada o servicio apagado).", r.message)
+        Next
+    End Sub
 End Class
