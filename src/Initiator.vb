@@ -351,8 +351,8 @@ Public NotInheritable Class Mensajes
     Private Shared Function LoadSettings() As SettingsRoot
         If Not File.Exists(SETTINGS_PATH) Then Return Nothing
         Try
-            ' Lines are cleaned one by one, so only line comments are removed. Any read or
-            ' parse failure returns Nothing, and callers then use their defaults.
+            ' Lines are cleaned one by one, so only line comments are removed. A file that
+            ' can't be read or parsed raises an error instead of falling back to the defaults.
             Dim rawAll As String() = File.ReadAllLines(SETTINGS_PATH, Encoding.UTF8)
 
             Dim cleaned As New StringBuilder()
@@ -363,10 +363,13 @@ Public NotInheritable Class Mensajes
 
                 If idxComment >= 0 Then
                     ' The first "//" in a line is treated as a comment start only when it
-                    ' comes before any "://". A line holding a URL therefore keeps everything
-                    ' after its scheme, including any trailing comment on that line.
+                    ' comes before any "://". In a line holding a URL, the next "//" after
+                    ' its scheme starts a trailing comment.
                     If idxUrl = -1 OrElse idxComment < idxUrl Then
                         line = line.Substring(0, idxComment)
+                    Else
+                        idxComment = line.IndexOf("//", idxUrl + 3)
+                        If idxComment >= 0 Then line = line.Substring(0, idxComment)
                     End If
                 End If
 
@@ -378,8 +381,8 @@ Public NotInheritable Class Mensajes
             Dim ser As New JavaScriptSerializer()
             Dim cfg = ser.Deserialize(Of SettingsRoot)(cleanedJson)
             Return cfg
-        Catch
-            Return Nothing
+        Catch ex As Exception
+            Throw New InvalidDataException("No se pudo leer la configuración " & SETTINGS_PATH & ": " & ex.Message, ex)
         End Try
     End Function
 

@@ -19,7 +19,7 @@ Public Class EnviarWhatsappTests
         File.WriteAllText(SettingsPath,
             "{" & vbLf &
             "  // Bridge settings" & vbLf &
-            "  ""Kestrel"": { ""Endpoints"": { ""Http"": { ""Url"": """ & url & """ } } }," & vbLf &
+            "  ""Kestrel"": { ""Endpoints"": { ""Http"": { ""Url"": """ & url & """ } } }, // bridge URL" & vbLf &
             "  // Messaging mode" & vbLf &
             "  ""MessagingApi"": " & messagingApi & vbLf &
             "}")
@@ -76,9 +76,16 @@ Public Class EnviarWhatsappTests
             Assert.Equal({True, False}, bridge.Requests.Select(Function(q) q.Envio().useMock))
         End Using
 
-        ' With no settings file the message goes to http://localhost:5055 in mock mode.
-        File.Delete(SettingsPath)
         Using bridge As New TestListener("http://localhost:5055/")
+            ' A settings file that can't be parsed is an error, not mock mode at the default URL.
+            File.WriteAllText(SettingsPath, "{ ""MessagingApi"": { ""Mode"": ""Real"" ")
+            Dim r = Mensajes.EnviarWhatsapp("1", "", "a", "", "")
+            Assert.Equal(500, r.code)
+            Assert.StartsWith("No se pudo leer la configuración", r.message)
+            Assert.Empty(bridge.Requests)
+
+            ' With no settings file the message goes to http://localhost:5055 in mock mode.
+            File.Delete(SettingsPath)
             Mensajes.EnviarWhatsapp("1", "", "a", "", "")
 
             Assert.True(bridge.Requests.Single().Envio().useMock)
