@@ -57,8 +57,7 @@ Public Class TwilioBridgeClient
 
         Dim url As String = _baseUrl & "/bridge/twilio/send"
 
-        Dim httpRequest As HttpWebRequest
-        httpRequest = CType(WebRequest.Create(url), HttpWebRequest)
+        Dim httpRequest As HttpWebRequest = CType(WebRequest.Create(url), HttpWebRequest)
         httpRequest.Method = "POST"
         httpRequest.ContentType = "application/json; charset=utf-8"
         httpRequest.Accept = "application/json"
@@ -376,11 +375,8 @@ Public NotInheritable Class Mensajes
                 cleaned.AppendLine(line)
             Next
 
-            Dim cleanedJson As String = cleaned.ToString()
-
             Dim ser As New JavaScriptSerializer()
-            Dim cfg = ser.Deserialize(Of SettingsRoot)(cleanedJson)
-            Return cfg
+            Return ser.Deserialize(Of SettingsRoot)(cleaned.ToString())
         Catch ex As Exception
             Throw New InvalidDataException("No se pudo leer la configuración " & SETTINGS_PATH & ": " & ex.Message, ex)
         End Try
@@ -506,7 +502,7 @@ Public NotInheritable Class Mensajes
             ' The field names are appended only to message, because errorMessage was set
             ' earlier. For example: "Faltan datos requeridos o hay datos inválidos,
             ' telefonoDestino, mensajeTexto".
-            r.message = r.message & ", " & [String].Join(", ", missing.ToArray())
+            r.message = r.message & ", " & String.Join(", ", missing)
         Catch
         End Try
 
